@@ -271,8 +271,8 @@ Module modMezan
         Try
 
             T = Mezan.Data.Fill_Table("SELECT SV_Value FROM ECS_System_Values WHERE(SV_Name = 'RMT_RemoteActive')OR(SV_Name = 'Mode_EOD_State')ORDER BY SV_Name")
-            RmtActive = FixNull(T.Rows(0).Item(0).ToString)
-            State = FixNull(T.Rows(1).Item(0).ToString)
+            RmtActive = FixNull(T.Rows(1).Item(0).ToString)
+            State = FixNull(T.Rows(0).Item(0).ToString)
 
         Catch ex As Exception
         End Try

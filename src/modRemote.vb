@@ -547,7 +547,8 @@ Module modRemote
                 msg = "Error_20|" & "تاريخ الفرع المطلوب غير مطابق"
                 ChkOrder = False
             End If
-        Else
+        End If
+        If msg = "" Then
             If EODState = 1 Or EODState = 2 And IsTransaction Then
                 msg = "Error_30|" & "الفرع في طور اجراءات نهاية اليوم"
                 Cmd_Id = 999

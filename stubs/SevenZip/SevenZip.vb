@@ -1,0 +1,28 @@
+' Stand-in for the SevenZip library, which loads Windows' 7z.dll and is not served here: only the
+' members that SelleVik calls. The extraction is handed on to SharpCompress.
+Imports SharpCompress.Archives
+Imports SharpCompress.Archives.SevenZip
+Imports SharpCompress.Common
+
+Public MustInherit Class SevenZipBase
+    ''' <summary>Names 7z.dll; SharpCompress needs no native library, so nothing is loaded.</summary>
+    Public Shared Sub SetLibraryPath(ByVal libraryPath As String)
+    End Sub
+End Class
+
+Public Class SevenZipExtractor
+    Inherits SevenZipBase
+
+    Private ReadOnly archiveFileName As String
+
+    Public Sub New(ByVal archiveFullName As String)
+        archiveFileName = archiveFullName
+    End Sub
+
+    ''' <summary>Extracts every entry, with its folders, into the folder given.</summary>
+    Public Sub ExtractArchive(ByVal directory As String)
+        Using archive = SevenZipArchive.OpenArchive(archiveFileName)
+            archive.WriteToDirectory(directory, New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
+        End Using
+    End Sub
+End Class
