@@ -40,9 +40,10 @@ Module modGlobal
             End If
         Next
 
-        ' The Bitmap keeps the source open until disposed, so the output goes to a second name and
-        ' is swapped in afterwards.
-        Dim bmp As New Bitmap(sFName)
+        ' The picture is read and written through streams, since GDI+ takes file names as they are
+        ' and these are built with backslashes. The output goes to a second name and is swapped in
+        ' afterwards.
+        Dim bmp As New Bitmap(New MemoryStream(File.ReadAllBytes(sFName)))
 
         myEncoder = Imaging.Encoder.Quality
         myEncoderParameters = New Imaging.EncoderParameters(1)
@@ -50,7 +51,9 @@ Module modGlobal
         myEncoderParameter = New Imaging.EncoderParameter(myEncoder, 20L)
         myEncoderParameters.Param(0) = myEncoderParameter
 
-        bmp.Save(strOutputFileName, jgpEncoder, myEncoderParameters)
+        Using out As FileStream = File.Create(strOutputFileName)
+            bmp.Save(out, jgpEncoder, myEncoderParameters)
+        End Using
         bmp.Dispose()
         Application.DoEvents()
 

@@ -43,7 +43,7 @@ Module modUpdate
 		wst = Environ("Temp")
 		If Not wst.Substring(wst.Length - 1) = "\" Then wst &= "\"
 		Dim slf As String = Application.ExecutablePath
-		Dim fna = slf.Substring(InStrRev(slf, "\"))
+		Dim fna = Path.GetFileName(slf)
 		Dim fne As String = fna.Substring(0, InStrRev(fna, ".")) & "7z"
 		' Get current file Version
 		Dim va = Application.ProductVersion & "...."
