@@ -19,8 +19,9 @@ Public Class SevenZipExtractor
         archiveFileName = archiveFullName
     End Sub
 
-    ''' <summary>Extracts every entry, with its folders, into the folder given.</summary>
+    ''' <summary>Extracts every entry, with its folders, into the folder given, which is made where missing.</summary>
     Public Sub ExtractArchive(ByVal directory As String)
+        IO.Directory.CreateDirectory(directory)
         Using archive = SevenZipArchive.OpenArchive(archiveFileName)
             archive.WriteToDirectory(directory, New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
         End Using
