@@ -17,7 +17,7 @@ Public Class ByName
 End Class
 
 ''' <summary>
-''' The program as the branch runs it: a fresh stand-in database (stubs/mariadb.sh), the trust file
+''' The program as the branch runs it: a fresh stand-in database (stubs/mariadb.sh) and log, the trust file
 ''' in the working folder, and the application's own main form on a thread with its message loop,
 ''' listening on Port. Db is a second connection for putting data in and reading rows back.
 ''' </summary>
@@ -33,6 +33,8 @@ Public Class Branch
 
     Public Sub New()
         Run("bash", Path.Combine(Root, "stubs", "mariadb.sh") & " " & DbName)
+        Dim logs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Dordanor", "Renritix", "Log")
+        If Directory.Exists(logs) Then Array.ForEach(Directory.GetFiles(logs, "Zgl_*-" & DbName & "-*.log"), AddressOf File.Delete)
         Directory.CreateDirectory(Work)
         Environment.CurrentDirectory = Work
         File.WriteAllText("firewall", "firewall=off" & vbLf)

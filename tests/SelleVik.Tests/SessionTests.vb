@@ -11,12 +11,12 @@ Partial Public Class BranchTests
 
     <Fact>
     Public Sub Session_TrustedPeerIsGreetedAndLeavesTheListWhenClosed()
-        Dim before As Integer = Sessions()
+        Assert.True(Branch.WaitFor(Function() Sessions() = 0))
         Using r As New Remote
             Assert.Equal("Connect_OK<EOM>", r.Greeting)
-            Assert.Equal(before + 1, Sessions())
+            Assert.Equal(1, Sessions())
         End Using
-        Assert.True(Branch.WaitFor(Function() Sessions() = before))
+        Assert.True(Branch.WaitFor(Function() Sessions() = 0))
     End Sub
 
     <Fact>

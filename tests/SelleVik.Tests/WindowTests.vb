@@ -38,6 +38,19 @@ Partial Public Class BranchTests
     End Sub
 
     <Fact>
+    Public Sub Start_WrongLogInIsLoggedAndEnds()
+        B.Sql("UPDATE ECS_Users SET US_Password = 'changed' WHERE US_Id = 1")
+        Try
+            Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & GetType(SelleVik.frmMain).Assembly.Location & """ ""server=localhost;database=" & Branch.DbName & ";port=7893""") With {.WorkingDirectory = B.Work, .UseShellExecute = False})
+                Assert.True(p.WaitForExit(60000))
+            End Using
+        Finally
+            B.Sql("UPDATE ECS_Users SET US_Password = 'ps005' WHERE US_Id = 1")
+        End Try
+        Assert.Contains(B.LogLines(), Function(l) l.Contains("Login Error: Wrong user name or password: Msys001005"))
+    End Sub
+
+    <Fact>
     Public Sub Start_TitleHeaderLogInAndListBox()
         Dim title As String = "SelleVik 1.0.0.0"
         Assert.Equal(title, B.OnUI(Function() B.Form.Text))
