@@ -73,22 +73,24 @@ Public Class Branch
         Return CType(Form.Invoke(f), T)
     End Function
 
-    ''' <summary>Runs a statement with its values as @p0, @p1, ...</summary>
+    ''' <summary>A command on Db with its values as @p0, @p1, ...</summary>
+    Private Function Command(ByVal statement As String, ByVal values() As Object) As MySqlCommand
+        Dim cmd As New MySqlCommand(statement, Db)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
+    End Function
+
     Public Function Sql(ByVal statement As String, ByVal ParamArray values() As Object) As Integer
-        Using cmd As New MySqlCommand(statement, Db)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
+        Using cmd As MySqlCommand = Command(statement, values)
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
 
     ''' <summary>The first value of the query as text; Nothing where there is no row.</summary>
     Public Function Value(ByVal query As String, ByVal ParamArray values() As Object) As String
-        Using cmd As New MySqlCommand(query, Db)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
+        Using cmd As MySqlCommand = Command(query, values)
             Dim v As Object = cmd.ExecuteScalar()
             Return If(v Is Nothing, Nothing, v.ToString)
         End Using
