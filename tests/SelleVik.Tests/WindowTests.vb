@@ -126,6 +126,7 @@ Partial Public Class BranchTests
                    Return 0
                End Function)
         Dim logs() As String = Directory.GetFiles(SelleVik.modGlobal.Log_Path, "Zgl_*.log").Select(Function(f) Path.GetFileName(f)).ToArray
+        Array.ForEach(Directory.GetFiles(SelleVik.modGlobal.Log_Path, "Zgl_0-old-*.log"), AddressOf File.Delete)
         Assert.Equal(10, logs.Length)
         Assert.Contains("Zgl_localhost-" & Branch.DbName & "-" & Format(Now, "yyyy-MM-dd") & ".log", logs)
     End Sub
