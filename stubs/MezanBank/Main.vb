@@ -78,8 +78,8 @@ Public Class clsSystem
 
     ''' <summary>Changes a system value; an unknown name raises an error.</summary>
     Public Sub SystemValue_Set(ByVal Name As String, ByVal Value As String)
-        If M.Data.Execute("UPDATE ECS_System_Values SET SV_Value = @p1 WHERE SV_Name = @p0", Name, Value) = 0 AndAlso
-           M.Data.Scalar("SELECT COUNT(*) FROM ECS_System_Values WHERE SV_Name = @p0", Name).ToString = "0" Then
+        ' The connection counts matched rows, so an unchanged value still counts 1.
+        If M.Data.Execute("UPDATE ECS_System_Values SET SV_Value = @p1 WHERE SV_Name = @p0", Name, Value) = 0 Then
             Throw New ArgumentException("Unknown system value: " & Name)
         End If
     End Sub
