@@ -87,6 +87,7 @@ Module modUpdate
 				End If
 			End If
 		Next
+		If r = vas2.Length Then temp_file = "" ' no newer archive
 		remoteFileName = temp_file
 	End Function
 
