@@ -115,7 +115,7 @@ Module modRemote
         For I = 4 To UBound(ss)
             If ss(I).Trim <> "" Then LogVal = LogVal & ss(I) & ","
         Next
-        IsTransaction = False
+        IsTransaction = (Cmd_Id = 120 Or Cmd_Id = 121 Or Cmd_Id = 130 Or Cmd_Id = 131) ' the transfers, set before ChkOrder checks them
         If LogVal.Substring(LogVal.Length - 1) = "," Then LogVal = LogVal.Substring(0, LogVal.Length - 1)
 
         Add_To_Log("Cmd=" & Cmd_Id.ToString.Trim & " < " & SockData & "-" & os.Replace(Order_Sgin, ""), Order_Sgin, False, False)
@@ -247,7 +247,7 @@ Module modRemote
 
                     Dim Query = Trim(ss(4))
                     Dim subTotal As Boolean = Trim(ss(5)) = "1"
-                    If Query.Length >= 6 AndAlso (Query.ToUpper.Substring(0, 7) = "SELECT " Or Query.ToUpper.Substring(0, 5) = "EXEC ") Then
+                    If Query.Length >= 6 AndAlso (Query.ToUpper.StartsWith("SELECT ") Or Query.ToUpper.StartsWith("EXEC ")) Then
                         Ret = SRun(Query, subTotal)
                     Else
                         LogOK = False
@@ -494,7 +494,9 @@ Module modRemote
         Dim Mesg As String = ""
         Dim request As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(url)
 
-        Dim data = request.GetResponse().ContentLength
+        Dim response As System.Net.WebResponse = request.GetResponse()
+        Dim data = response.ContentLength
+        response.Close()
 
 
         Dim x As String() = Mesg.Split(vbCr)
@@ -530,7 +532,7 @@ Module modRemote
                 msg = "Error_08| خطأ غير محدد في الإتصال"
                 Cmd_Id = 999
 
-                Add_To_Log("FromBank=" & OBKId & " , Bnk=" & OBKId, "", False, False)
+                Add_To_Log("FromBank=" & OBKId & " , Bnk=" & Mezan.System.Bank_Id, "", False, False)
                 ChkOrder = False
             ElseIf CBool(Mezan.System.Branch_Id <> fromBrn) And IsExe() Then
                 msg = "Error_09| خطأ غير محدد في الإتصال"

@@ -27,7 +27,7 @@ Module modTransaction
         If Dt IsNot Nothing AndAlso Dt.Rows.Count > 0 Then
             Dim tBrn = Dt.Rows(0)("TR_Branch")
             Dim tAPP = Dt.Rows(0)("TR_EntryMode")
-            If Brn = tBrn And tAPP = App_Id Then
+            If Not IsDBNull(tBrn) AndAlso Not IsDBNull(tAPP) AndAlso (Brn = tBrn And tAPP = App_Id) Then
                 OUt = ""
             End If
         End If
@@ -56,7 +56,7 @@ Module modTransaction
         If Dt IsNot Nothing AndAlso Dt.Rows.Count > 0 Then
             Dim tBrn = Dt.Rows(0)("BRN")
             Dim tAPP = Dt.Rows(0)("APP")
-            If Brn = tBrn And tAPP = App_Id Then
+            If Not IsDBNull(tBrn) AndAlso Not IsDBNull(tAPP) AndAlso (Brn = tBrn And tAPP = App_Id) Then
                 Out = ""
             End If
         End If
@@ -188,13 +188,13 @@ Module modTransaction
                 Bal = Val(Bal) - Val(Last_Bal)
             End If
             Dim Day_Diff As String = ""
-            If tDate <> "" Then
+            If tDate <> "" And IsDate(Last_Bal_Date) Then
                 Day_Diff = CInt(DateDiff(DateInterval.Day, CDate(Last_Bal_Date), CDate(tDate))).ToString
                 Day_Diff = CStr(Day_Diff)
             End If
             Desc = Desc.Replace("_", "").Replace("  ", " ").Replace("^", ",").Replace("|", ",")
 
-            If InStr(History2Out, "^" & Fy & "^") = 0 Then
+            If InStr("^" & History2Out, "^" & Fy & "^") = 0 Then
                 History2Out = History2Out & Fy & "^" & Ent & "^"
             End If
 

@@ -35,11 +35,11 @@ Partial Public Class BranchTests
         Using r As New Remote
             Dim reply As String = r.Order("2", "2002", "1", "2026/01/10", "0", "0")
             Assert.StartsWith("OK200_1000^2026/01/10|زبون^", reply)
-            Assert.Contains("|0^^0^^3^سحب|", reply)
+            Assert.Contains("|0^^3^سحب|", reply)
             Assert.EndsWith("|0^0^0^رصيد سابق^0|-300^22^3^wd^-300", reply)
             reply = r.Order("200", "2002", "1", "2026/01/01", "1", "1")
             Assert.StartsWith("OK200_1000^2026/01/01|", reply)
-            Assert.Contains("|0^^0^^3^Withdrawal|-300^", reply)
+            Assert.Contains("|0^^3^Withdrawal|-300^", reply)
             Assert.EndsWith("^0^Current balance^0|0^0^0^Previous balance^0|-300^31^3^wd^-300", reply)
         End Using
     End Sub
@@ -172,7 +172,9 @@ Partial Public Class BranchTests
             Assert.Equal("150.000", B.Value("SELECT TR_Amount FROM ECS_Transaction_Today WHERE TR_Id = @p0 AND TR_AccId = @p1", tr, credit))
             B.Sql("UPDATE ECS_Transaction_Today SET TR_Branch = 6 WHERE TR_Id = @p0", tr)
             Assert.StartsWith("Error_9002|", r.Order("215", tr))
-            B.Sql("UPDATE ECS_Transaction_Today SET TR_Branch = 5 WHERE TR_Id = @p0", tr)
+            B.Sql("UPDATE ECS_Transaction_Today SET TR_Branch = 5, TR_EntryMode = NULL WHERE TR_Id = @p0", tr)
+            Assert.StartsWith("Error_9002|", r.Order("215", tr))
+            B.Sql("UPDATE ECS_Transaction_Today SET TR_EntryMode = 10 WHERE TR_Id = @p0", tr)
             Assert.Equal("OK_215", r.Order("215", tr))
         End Using
         Assert.Equal("100", B.Value("SELECT MIN(TR_DF) FROM ECS_Transaction_Today WHERE TR_AccId = @p0", debit))
@@ -186,6 +188,10 @@ Partial Public Class BranchTests
         Using r As New Remote
             Dim kaid As String = r.Order("220", lines.ToArray).Substring(7)
             Assert.Equal("3^0", B.Value("SELECT CONCAT_WS('^', COUNT(*), SUM(TR_Amount)) FROM ECS_Transaction_Today INNER JOIN ECS_Transaction_Group ON TR_Id = TG_TrId WHERE TG_Id = @p0 AND TR_DF < 100", kaid).Replace(".000", ""))
+            Dim entryMode As String = "UPDATE ECS_Transaction_Today SET TR_EntryMode = @p1 WHERE TR_Id IN (SELECT TG_TrId FROM ECS_Transaction_Group WHERE TG_Id = @p0)"
+            B.Sql(entryMode, kaid, DBNull.Value)
+            Assert.StartsWith("Error_9002|", r.Order("225", kaid))
+            B.Sql(entryMode, kaid, 10)
             Assert.Equal("OK_225", r.Order("225", kaid))
             Assert.StartsWith("Error_9002|", r.Order("225", kaid))
         End Using
@@ -222,6 +228,9 @@ Partial Public Class BranchTests
                 B.Sql("UPDATE ECS_System_Values SET SV_Value = '3' WHERE SV_Name = 'Mode_EOD_State'")
                 Assert.StartsWith("Error_31|", r.Order("4", "2302", "1", "1"))
                 B.Sql("UPDATE ECS_System_Values SET SV_Value = '0' WHERE SV_Name = 'Mode_EOD_State'")
+                B.Sql("UPDATE ECS_System_Values SET SV_Value = '1' WHERE SV_Name = 'RMT_RemoteActive'")
+                Assert.StartsWith("OK001_", r.Order("1", "2302", "1", "u"))
+                Assert.StartsWith("Error_21|", r.Order("120", "2302", "1", "10", "0", "0", "x", "1"))
                 B.Sql("UPDATE ECS_System_Values SET SV_Value = '0' WHERE SV_Name = 'RMT_RemoteActive'")
                 Assert.StartsWith("OK001_", r.Order("1", "2302", "1", "u"))
                 Assert.StartsWith("Error_05|", r.Order("4", "2302", "1", "1"))
