@@ -49,7 +49,15 @@ Public Class frmMain
         'set the local port to listen to
         lisSock.LocalPort = RMT_Port
         'tell the Winsock to start listening
+        Err.Clear()
         lisSock.Listen()
+        If Err.Number <> 0 Then
+            Dim Mess = "Listen Error: " & Err.Description
+            Add_To_Log(Mess, "", False, False)
+            WriteIn_to_Event_Log("End Server" & vbCrLf & Mess, EventLogEntryType.Error, 0)
+            Application.Exit()
+            End
+        End If
 
 
         'Loading Events of Sock
@@ -123,13 +131,15 @@ Public Class frmMain
         sender.GetData(d)
         sender.Data = sender.Data + d
         ' InStr is 1-based. With Data "AB<EOM>CD", a is 3, the message is "AB", and Substring(7)
-        ' keeps "CD". Only one message is handled per arrival.
+        ' keeps "CD". Each whole message that has arrived is handled, until the connection closes.
         Dim a As Integer = InStr(sender.Data, EOM)
-        If (a > 0) Then
+        Do While (a > 0)
             d = sender.Data.Substring(0, a - 1)
             sender.Data = sender.Data.Substring(a + 4)
             ReciveData(sender, d)
-        End If
+            If Cmd_Id = -1 Then Exit Do
+            a = InStr(sender.Data, EOM)
+        Loop
     End Sub
 
     Public Sub ReciveData(ByVal sender As Winsock, ByVal SendLine As String)
@@ -142,7 +152,11 @@ Public Class frmMain
 
 
     Public Sub SendData(ByVal sender As Winsock, ByVal SendLine As String, ParamArray args() As String)
-        ' Every outgoing message ends with EOM, the same delimiter DataArrival splits on.
+        ' Every outgoing message ends with EOM, the same delimiter DataArrival splits on; the
+        ' items given after the command follow it, each after SEP.
+        For Each arg As String In args
+            SendLine &= SEP & arg
+        Next
         sender.Send(SendLine & EOM)
     End Sub
 
@@ -187,9 +201,10 @@ Public Class frmMain
         Me.Show()
     End Sub
 
-    Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
         ' Closing only hides the window to the tray, so Exit disposes the form instead of closing
-        ' it.
+        ' it. A Windows log-off or shutdown closes it.
+        If e.CloseReason = CloseReason.WindowsShutDown Then Return
         e.Cancel = True
         Me.Hide()
     End Sub

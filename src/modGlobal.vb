@@ -103,7 +103,7 @@ Module modGlobal
 #Region "Get_Log_Data"
     Public Function Get_Log_Data(Optional ByVal LogFile As String = "") As String
         Dim i As Integer = Val(LogFile)
-        If LogFile = "0" Or Val(LogFile) < 0 Then
+        If LogFile = "0" Or LogFile = "" Or Val(LogFile) < 0 Then
             ' Substring(6) drops the "OK015_" reply prefix.
             Dim ini As String() = Get_Logs_List.Substring(6).Split("|")
             ' Names end with "|", so the split leaves an empty last element: with 3 files, Length
@@ -145,7 +145,7 @@ Module modGlobal
         'Output: Full Path
         DataResultType = 1
         Dim i As Integer = Val(LogFile)
-        ' Unlike Get_Log_Data, an empty name also selects the last file here.
+        ' As in Get_Log_Data, an empty name also selects the last file.
         If LogFile = "0" Or LogFile = "" Or Val(LogFile) < 0 Then
             Dim ini As String() = Get_Logs_List.Substring(6).Split("|")
             Get_Log_File = Log_Path & ini(ini.Length + i - 2)

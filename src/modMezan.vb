@@ -22,7 +22,7 @@ Module modMezan
 
         If Err.Number = 0 Then
         Else
-            If Res.Substring(0, 6) <> "Error_" Then Res = "Error_" & Err.Number & "|" & Err.Description
+            If Left(Res, 6) <> "Error_" Then Res = "Error_" & Err.Number & "|" & Err.Description
         End If
         Return Res
 
@@ -98,7 +98,7 @@ Module modMezan
 
         Return Res
     End Function
-    Public Function Cach_Add_Down(ByVal AcNum As String, ByVal CCY As Integer, ByVal Amount As VariantType, ByVal ChqType As Integer, ByVal Chq As Integer, ByVal Desc As String, ByVal Remote_Tr As Long, ByVal Brn As Integer, ByVal UsrId As Integer, ByVal isHQ As Boolean) As String
+    Public Function Cach_Add_Down(ByVal AcNum As String, ByVal CCY As Integer, ByVal Amount As Decimal, ByVal ChqType As Integer, ByVal Chq As Integer, ByVal Desc As String, ByVal Remote_Tr As Long, ByVal Brn As Integer, ByVal UsrId As Integer, ByVal isHQ As Boolean) As String
         On Error Resume Next
         OpenConnection()
         Dim Res As String = ""
@@ -128,6 +128,10 @@ Module modMezan
 
 
                     Mezan.Data.ExecuteNonQuery(SQLJ)
+                    If Err.Number <> 0 Then ' without its journal row the posting is undone
+                        Res = "Error_" & Err.Number & "|" & Err.Description
+                        Mezan.Transaction.TransByCode.Delete(TrId, True, False)
+                    End If
                 Else
                     Dim ErrMsg As Object = Err.Description
                     If ErrMsg = "" Then
@@ -166,7 +170,7 @@ Module modMezan
         End If
         Return Res
     End Function
-    Public Function Cach_Add_Up(ByVal AcNum As String, ByVal CCY As Integer, ByVal Amount As VariantType, ByVal Desc As String, ByVal Remote_Tr As Long, ByVal Brn As Integer, ByVal UsrId As Integer, ByVal isHQ As Boolean) As String
+    Public Function Cach_Add_Up(ByVal AcNum As String, ByVal CCY As Integer, ByVal Amount As Decimal, ByVal Desc As String, ByVal Remote_Tr As Long, ByVal Brn As Integer, ByVal UsrId As Integer, ByVal isHQ As Boolean) As String
         On Error Resume Next
         OpenConnection()
         Dim Res As String = ""
@@ -189,6 +193,10 @@ Module modMezan
                     Dim SQLJ As String = "INSERT INTO RMT_Trans_Jornal (Func, Brn, L_Trans_Id, R_Trans_Id, Bu_Date, User_Id,State,Side,R_AccId, Amount)"
                     SQLJ = SQLJ & " VALUES(31, " & Brn & ", " & TrId & ", " & Remote_Tr & ",'" & Mezan.System.Business_Date & "'," & UsrId & ",1,'R'," & AccId & "," & Amount & ")"
                     Mezan.Data.ExecuteNonQuery(SQLJ)
+                    If Err.Number <> 0 Then ' without its journal row the posting is undone
+                        Res = "Error_" & Err.Number & "|" & Err.Description
+                        Mezan.Transaction.TransByCode.Delete(TrId, True, False)
+                    End If
                 Else
                     Dim ErrMsg As Object = Err.Description
                     If ErrMsg = "" Then
@@ -290,7 +298,7 @@ Module modMezan
         Dim pDate As Object = "2000/05/01"
 
         Dim Res As Object = "OK009_" & Mezan.System.Branch_Id & "|" & branchname & "|" & State & "|" & "5.9.599" & "|" & Bdate & "|" & RmtActive & "|" & RmtVer & "|" & RMT_Server & "|" & RMT_DataBase & "|" & Mezan.Data.Data_LCS & "|" & Platfrom & "|" & SQLVer & "|" & FIRW & "|" & bank & "|" & Mezan.System.Bank_Name & "|" & M_D & "|" & pDate & "|" & Mezan_Bank_Version & "|" & SysInfo_GetWindowsInfo()
-        T.Dispose()
+        If T IsNot Nothing Then T.Dispose()
         Return Res
     End Function
     Public Function Get_Acc_Info(ByVal AccId As Integer, ByVal isHQ As Boolean) As String
@@ -396,6 +404,7 @@ Module modMezan
                 Return Res
             End If
         Catch ex As Exception
+            Throw ' the caller answers the error
         End Try
         Return ""
     End Function
@@ -529,7 +538,7 @@ Finished:
                     If IsDate(cv) And [ctype] = "DateTime" Then
 
                         If IsFullDate Then
-                            cv = Format(CDate(cv), "yyyy/MM/dd hh:mm:ss")
+                            cv = Format(CDate(cv), "yyyy/MM/dd HH:mm:ss")
                         Else
                             cv = Format(CDate(cv), "yyyy/MM/dd")
                         End If

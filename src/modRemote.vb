@@ -208,7 +208,7 @@ Module modRemote
                     LogOK = True
 
                     IsTransaction = True
-                    Dim AccTo As Long = Val(ss(6))
+                    Dim AccTo As Decimal = Val(ss(6))
                     Dim speed As Long = Val(ss(7))
                     Dim opType As Long = Val(ss(8))
                     Dim notes As String = ss(9)
@@ -228,7 +228,7 @@ Module modRemote
                     LogOK = True
 
                     IsTransaction = True
-                    Dim AccTo As Long = Val(ss(6))
+                    Dim AccTo As Decimal = Val(ss(6))
                     Dim notes As String = ss(9)
                     Dim amo As String = ss(8)
                     Ret = Cach_Add_Up(Acc, Brn, AccTo,

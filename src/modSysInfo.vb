@@ -22,7 +22,7 @@ Module modSysInfo
 
         objWMIService = Nothing
     End Function
-    Public Function SysInfo_WindowsCaption(Optional ByVal Install_Date As String = "") As String
+    Public Function SysInfo_WindowsCaption(Optional ByRef Install_Date As String = "") As String
         On Error Resume Next
 
         Dim Instal_Resultado As String = ""
@@ -90,7 +90,9 @@ Module modSysInfo
         If p_SysInfo = "" Then
 
             ' A missing BuildLab value gives an empty last field.
-            Dim BuildType As String = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion").GetValue("BuildLab", "").ToString
+            Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
+            Dim BuildType As String = key.GetValue("BuildLab", "").ToString
+            key.Close()
 
             ' Fields stay in this order: caption with bitness, memory, activation, build label,
             ' separated by semicolons.

@@ -93,10 +93,11 @@ Module modUpdate
 
     Sub UnZip(ByVal ZipFile As String, ByVal ExtractTo As String)
         On Error Resume Next
-        SevenZipBase.SetLibraryPath(".\7z.dll")
+        SevenZipBase.SetLibraryPath(Application.StartupPath & "\7z.dll")
         Dim tmp7zip As SevenZipExtractor
         tmp7zip = New SevenZipExtractor(ZipFile)
         tmp7zip.ExtractArchive(ExtractTo)
+        tmp7zip.Dispose()
     End Sub
 
 

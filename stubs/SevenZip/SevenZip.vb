@@ -12,6 +12,7 @@ End Class
 
 Public Class SevenZipExtractor
     Inherits SevenZipBase
+    Implements IDisposable
 
     Private ReadOnly archiveFileName As String
 
@@ -25,5 +26,9 @@ Public Class SevenZipExtractor
         Using archive = SevenZipArchive.OpenArchive(archiveFileName)
             archive.WriteToDirectory(directory, New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
         End Using
+    End Sub
+
+    ''' <summary>Each extraction opens and closes the archive itself, so nothing stays open.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class

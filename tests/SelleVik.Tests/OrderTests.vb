@@ -25,6 +25,11 @@ Partial Public Class BranchTests
         End Using
         Assert.Equal("samer", B.Value("SELECT Name FROM RMT_Users WHERE Us_Id = 7 AND Br_Id = 9"))
         Assert.Equal("1", B.Value("SELECT O_State FROM RMT_Orders_In WHERE O_Command = 1 AND O_Desc LIKE '%|2001|%'"))
+        B.Sql("ALTER TABLE ECS_Master MODIFY Ma_CustClass INT NULL DEFAULT 0")
+        B.Sql("UPDATE ECS_Master SET Ma_CustClass = NULL WHERE Ma_AccId = @p0", acc)
+        Using r As New Remote
+            Assert.StartsWith("Error_13|", r.Order("1", "2001", "1", "samer"))
+        End Using
     End Sub
 
     <Fact>
@@ -123,17 +128,23 @@ Partial Public Class BranchTests
     Public Sub Order120To131_CashTransfersDownAndUp()
         Dim acc As String = NewAccount("2120")
         Using r As New Remote
-            Dim request As String = Remote.Request("120", {"2120", "1", "400", "0", "0", "from 9", "31"})
+            Dim request As String = Remote.Request("120", {"2120", "1", "400.25", "0", "0", "from 9", "31"})
             Dim down As String = r.Ask(request).Substring(6)
-            Assert.Equal("400.000", B.Value("SELECT SUM(TR_Amount) FROM ECS_Transaction_Today WHERE TR_AccId = @p0 AND TR_DF < 100", acc))
+            Assert.Equal("400.250", B.Value("SELECT SUM(TR_Amount) FROM ECS_Transaction_Today WHERE TR_AccId = @p0 AND TR_DF < 100", acc))
             Assert.Equal("21^31^1", B.Value("SELECT CONCAT_WS('^', Func, R_Trans_Id, State) FROM RMT_Trans_Jornal WHERE L_Trans_Id = @p0", down))
             Assert.Contains("I^" & request.Split("^"c)(0) & "^1|", r.Order("20", "x"))
             Assert.Equal("OK121_", r.Order("121", down))
             Assert.Equal("100", B.Value("SELECT State FROM RMT_Trans_Jornal WHERE L_Trans_Id = @p0", down))
-            Dim up As String = r.Order("130", "2120", "1", "250", "0", "41", "to 9").Substring(6)
-            Assert.Equal("-250.000", B.Value("SELECT SUM(TR_Amount) FROM ECS_Transaction_Today WHERE TR_AccId = @p0 AND TR_DF < 100", acc))
+            Dim up As String = r.Order("130", "2120", "1", "250.75", "0", "41", "to 9").Substring(6)
+            Assert.Equal("-250.750", B.Value("SELECT SUM(TR_Amount) FROM ECS_Transaction_Today WHERE TR_AccId = @p0 AND TR_DF < 100", acc))
             Assert.Equal("31^41^1", B.Value("SELECT CONCAT_WS('^', Func, R_Trans_Id, State) FROM RMT_Trans_Jornal WHERE L_Trans_Id = @p0", up))
             Assert.Equal("OK131_", r.Order("131", up))
+            B.Sql("RENAME TABLE RMT_Trans_Jornal TO RMT_Trans_Jornal_Off")
+            Try
+                Assert.StartsWith("Error_", r.Order("120", "2120", "1", "5", "0", "0", "no journal", "32"))
+            Finally
+                B.Sql("RENAME TABLE RMT_Trans_Jornal_Off TO RMT_Trans_Jornal")
+            End Try
             Assert.Equal("", B.Value("SELECT SUM(TR_Amount) FROM ECS_Transaction_Today WHERE TR_AccId = @p0 AND TR_DF < 100", acc))
         End Using
     End Sub
@@ -144,6 +155,7 @@ Partial Public Class BranchTests
         Using r As New Remote
             Assert.Equal("OK60_Ma_AcNum^Ma_Name|2060^ماهر", r.Order("60", "SELECT Ma_AcNum, Ma_Name FROM ECS_Master WHERE Ma_AcNum = '2060'", "0"))
             Assert.StartsWith("Error_10|", r.Order("60", "DELETE FROM ECS_Master WHERE Ma_AcNum = '2060'", "0"))
+            Assert.Equal("OK60_d|2026/01/02 15:04:05", r.Order("60", "SELECT CAST('2026-01-02 15:04:05' AS DATETIME) AS d", "1"))
             Assert.Equal("", r.Order("601", "UPDATE ECS_Master SET Ma_Email = 'm@x' WHERE Ma_AcNum = '2060'"))
         End Using
         Assert.Equal("m@x", B.Value("SELECT Ma_Email FROM ECS_Master WHERE Ma_AcNum = '2060'"))

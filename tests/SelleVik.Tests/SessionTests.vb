@@ -48,6 +48,24 @@ Partial Public Class BranchTests
             Dim reply As String = Text.Encoding.ASCII.GetString(r.Receive())
             Assert.Matches("^[0-9a-f]+<EOM>$", reply)
             Assert.StartsWith("OK009_5|", Resecret(reply.Substring(0, reply.Length - 5)))
+            r.Send(message & message)
+            For i As Integer = 1 To 2
+                reply = Text.Encoding.ASCII.GetString(r.Receive())
+                Assert.StartsWith("OK009_5|", Resecret(reply.Substring(0, reply.Length - 5)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Session_SendBySIdSendsTheCommandAndItsData()
+        Using r As New Remote
+            Dim list As FieldInfo = GetType(SelleVik.frmMain).GetField("nWinsock", BindingFlags.NonPublic Or BindingFlags.Instance)
+            B.OnUI(Function()
+                       Dim open As ArrayList = CType(list.GetValue(B.Form), ArrayList)
+                       B.Form.Send_By_SId(CType(open(open.Count - 1), SelleVik.Winsock).SId, "Msg", "data")
+                       Return 0
+                   End Function)
+            Assert.Equal("Msg|data<EOM>", Text.Encoding.Default.GetString(r.Receive()))
         End Using
     End Sub
 

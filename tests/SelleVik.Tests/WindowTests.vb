@@ -38,7 +38,7 @@ Partial Public Class BranchTests
     End Sub
 
     <Fact>
-    Public Sub Start_WrongLogInIsLoggedAndEnds()
+    Public Sub Start_WrongLogInOrPortInUseIsLoggedAndEnds()
         B.Sql("UPDATE ECS_Users SET US_Password = 'changed' WHERE US_Id = 1")
         Try
             Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & GetType(SelleVik.frmMain).Assembly.Location & """ ""server=localhost;database=" & Branch.DbName & ";port=7893""") With {.WorkingDirectory = B.Work, .UseShellExecute = False})
@@ -48,6 +48,12 @@ Partial Public Class BranchTests
             B.Sql("UPDATE ECS_Users SET US_Password = 'ps005' WHERE US_Id = 1")
         End Try
         Assert.Contains(B.LogLines(), Function(l) l.Contains("Login Error: Wrong user name or password: Msys001005"))
+        Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & GetType(SelleVik.frmMain).Assembly.Location & """ ""server=localhost;database=" & Branch.DbName & ";port=" & Branch.Port & """") With {.WorkingDirectory = B.Work, .UseShellExecute = False})
+            Dim ended As Boolean = p.WaitForExit(60000)
+            If Not ended Then p.Kill()
+            Assert.True(ended)
+        End Using
+        Assert.Contains(B.LogLines(), Function(l) l.Contains("Listen Error: "))
     End Sub
 
     <Fact>
