@@ -87,10 +87,10 @@ Module modRemote
         Dim Ord As String = Trim(ss(0)) & "^^" ' Add ^ for add date
         Dim UserId As Integer = Trim(ss(1))
         Dim Key As String = Trim(ss(2))
-        Dim X As String = Trim(ss(3)) & "-"
-        Dim Y() As Object = X.Split("-")
-        Dim BankId As Integer = Val(Y(0))
-        Cmd_Id = Val(Y(1))
+        Dim BranchCmd As String = Trim(ss(3)) & "-"
+        Dim BranchCmdParts() As String = BranchCmd.Split("-")
+        Dim FromBrn As Integer = Val(BranchCmdParts(0))
+        Cmd_Id = Val(BranchCmdParts(1))
         Dim Cmd As String = Trim(ss(4)) ',Acc,Brn
 
         If InStr(Cmd, ".") = 0 Then Cmd = "." & Cmd
@@ -109,9 +109,9 @@ Module modRemote
         Dim LogOK As Boolean = False
         Dim LogVal As String = ""
         Dim MezanDate = Mezan.System.Business_Date
-        Dim X1() As Object = Microsoft.VisualBasic.Left(ss(3), InStr(ss(3) & "-", "-") - 1).Split("!")
-        Dim BanNum As Integer = Val(X1(1))
-        If BanNum <> Val(Mezan.System.Bank_Id) Then Cmd_Id = -1
+        Dim BranchBank() As String = Microsoft.VisualBasic.Left(ss(3), InStr(ss(3) & "-", "-") - 1).Split("!")
+        Dim BankNum As Integer = Val(BranchBank(1))
+        If BankNum <> Mezan.System.Bank_Id Then Cmd_Id = -1
         For I = 4 To UBound(ss)
             If ss(I).Trim <> "" Then LogVal = LogVal & ss(I) & ","
         Next
@@ -120,23 +120,23 @@ Module modRemote
 
         Add_To_Log("Cmd=" & Cmd_Id.ToString.Trim & " < " & SockData & "-" & os.Replace(Order_Sgin, ""), Order_Sgin, False, False)
 
-        If Cmd_Id > 21999 OrElse ChkOrder(Order, BankId, Cmd_Id, Order_Date, Ret) Then
+        If Cmd_Id > 21999 OrElse ChkOrder(Order, FromBrn, Cmd_Id, Order_Date, Ret) Then
 
             Select Case Cmd_Id
 
                 Case 1 ' Get Customer all information
-                    Dim Id As String = Trim(ss(6))
+                    Dim UserName As String = Trim(ss(6))
                     LogOK = True
-                    If Not Addonly Then AddUser(Key, UserId, Id)
+                    If Not Addonly Then AddUser(Key, UserId, UserName)
                     Ret = Get_Cust_Info(Acc, Brn, UserId, sok.IsHQ)
 
                 Case 2, 200 ' History Account
                     LogOK = True
-                    Dim Id As String = Trim(ss(6))
+                    Dim StartDate As String = Trim(ss(6))
                     Dim MonthPrev As Boolean = Val(ss(7)) = 1
                     Dim nRec As Integer = Val(ss(8))
 
-                    Ret = GetHistory(Acc, Brn, UserId, Id, MonthPrev, sok.IsHQ, nRec)
+                    Ret = GetHistory(Acc, Brn, UserId, StartDate, MonthPrev, sok.IsHQ, nRec)
 
                 Case 201
                     LogOK = True
@@ -165,9 +165,9 @@ Module modRemote
                     Ret = Get_Chq_State(Acc, Brn, Num, sok.IsHQ)
 
                 Case 5 'Find Renritix Code
-                    Dim Amount As Long = Val(ss(4))
-                    Dim Move As Boolean = Val(ss(5)) = 1
-                    Ret = Get_Renritix_Code(Amount, Move)
+                    Dim Acc_Id As Long = Val(ss(4))
+                    Dim IsNew As Boolean = Val(ss(5)) = 1
+                    Ret = Get_Renritix_Code(Acc_Id, IsNew)
                 Case 6 'Mobile To Account Number
                     LogOK = True
                     Dim Mobile = Trim(ss(4))
@@ -179,7 +179,6 @@ Module modRemote
 
                 Case 10
                     LogOK = True
-                    Dim groupCode As Long = Val(ss(6))
                     Ret = Get_User_List()
 
                 Case 15 'Remote Log files list
@@ -254,7 +253,7 @@ Module modRemote
                         Ret = ""
                     End If
 
-                Case 601 'Select Queries
+                Case 601 'Execute a statement
                     LogOK = True
 
                     Dim Query = Trim(ss(4))
@@ -262,8 +261,8 @@ Module modRemote
                     Ret = SRun_Execute(Query)
                 Case 710
                     LogOK = True
-                    Dim Qur = Trim(ss(4))
-                    Ret = GetGeneralLeadger(Qur)
+                    Dim LedgerDate = Trim(ss(4))
+                    Ret = GetGeneralLeadger(LedgerDate)
                 Case 70 'Search for Acc Name in All Account
                     Dim Str_Name = Trim(ss(4)) 'Seaech by part of Account Name
                     Ret = SearchName(Str_Name)
@@ -282,21 +281,21 @@ Module modRemote
                     Dim cd = Mezan.Account.Get_Acc_Id(AccD, Brn)
                     Dim cc = Mezan.Account.Get_Acc_Id(AccC, Brn)
 
-                    Dim AmoD = Val(ss(7))
-                    Dim AmoC = Val(ss(8))
-                    Dim AmoF = Val(ss(9))
+                    Dim Tr = Val(ss(7))
+                    Dim Amount = Val(ss(8))
+                    Dim Chq = Val(ss(9))
                     Dim Note = Trim(ss(10))
-                    Dim Loc = Val(ss(11))
+                    Dim FuncId = Val(ss(11))
 
-                    Ret = Add_TransByCode(BankId, cd, cc, AmoD, AmoC, AmoF, Note, Loc)
+                    Ret = Add_TransByCode(FromBrn, cd, cc, Tr, Amount, Chq, Note, FuncId)
 
                 Case 215 ''Delete Trasaction
                     Dim TrCode As Long = Trim(ss(4))
-                    Ret = Delete_TransByCode(BankId, TrCode)
+                    Ret = Delete_TransByCode(FromBrn, TrCode)
 
                 Case 220 'Add Kaid
-                    Dim TrCode = Val(ss(4))
-                    Dim PayMeth = Trim(ss(5))
+                    Dim FuncId = Val(ss(4))
+                    Dim EntDesc = Trim(ss(5))
                     Brn = Val(ss(6))
 
                     Dim strTransAcc = Trim(ss(7))
@@ -380,13 +379,13 @@ Module modRemote
                     Dim C20 = Val(ss(46))
                     Dim acc20 = Mezan.Account.Get_Acc_Id(strToAcc20, Brn)
                     '################################################################
-                    Ret = Add_Kaid(BankId, TrCode, PayMeth,
+                    Ret = Add_Kaid(FromBrn, FuncId, EntDesc,
                                         acc1, C1, acc2, C2, acc3, C3, acc4, C4, acc5, C5, acc6, C6, acc7, C7, acc8, C8,
                                         acc9, C9, acc10, C10, acc11, C11, acc12, C12, acc13, C13, acc14, C14, acc15, C15,
                                         acc16, C16, acc17, C17, acc18, C18, acc19, C19, acc20, C20)
                 Case 225
-                    Dim TrCode As Long = Trim(ss(4))
-                    Ret = Delete_Kaid(BankId, TrCode)
+                    Dim KaidId As Long = Trim(ss(4))
+                    Ret = Delete_Kaid(FromBrn, KaidId)
 
                 Case 9990
                     Dim IsHQstr = Trim(ss(4))
@@ -409,9 +408,9 @@ Module modRemote
 
             Dim st As String = "0"
             If Ret.Substring(0, 2) = "OK" Then st = "1"
-            Dim S9 As String = "INSERT INTO RMT_Orders_In (Branch, UserId, OrderId, O_Desc, O_Date, O_State, O_Command,O_BDate) VALUES (" _
+            Dim SQL As String = "INSERT INTO RMT_Orders_In (Branch, UserId, OrderId, O_Desc, O_Date, O_State, O_Command,O_BDate) VALUES (" _
             & Val(Key) & ", " & UserId & ", N'" & Replace(Order, "'", "''") & "',N'" & Replace(os, "'", "''") & "', '" & t & "'," & st & "," & Cmd_Id & ",'" & Mezan.System.Business_Date & "')"
-            Mezan.Data.ExecuteNonQuery(S9)
+            Mezan.Data.ExecuteNonQuery(SQL)
 
 
             Dim Rs As New DataTable
