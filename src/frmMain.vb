@@ -24,7 +24,7 @@ Public Class frmMain
         If Command() <> "" Then
             ' Arguments are KEY=value pairs separated by semicolons, for example
             ' "server=A;port=9000". Spaces are removed, and keys match regardless of case.
-            Cmd = Trim((Command.Replace(" ", "") & ";;;;;")).Split(CChar(";"))
+            Cmd = Trim(Command.Replace(" ", "") & ";;;;;").Split(";"c)
             i = Cmd.Length
             For j = 0 To i
                 Cmd(j) = Cmd(j) & "        "
@@ -66,8 +66,8 @@ Public Class frmMain
         Call KillAllPics()
     End Sub
     Private Sub ConnectionRequest(ByVal sender As Winsock, ByVal requestID As System.Net.Sockets.Socket)
-        Dim RemoteIP As String = requestID.RemoteEndPoint.ToString.Split(CChar(":"))(0)
-        Dim LocalIp As String = requestID.LocalEndPoint.ToString.Split(CChar(":"))(0)
+        Dim RemoteIP As String = requestID.RemoteEndPoint.ToString.Split(":"c)(0)
+        Dim LocalIp As String = requestID.LocalEndPoint.ToString.Split(":"c)(0)
         If IsTrustIp(RemoteIP, LocalIp) Then
             Dim wc As New Winsock
             Dim s As String = NewSessionId()
@@ -123,7 +123,6 @@ Public Class frmMain
             ' and the lookups by SId rely on.
             Me.nWinsock.Remove(sender)
         End If
-        Dim s = Me.nWinsock.Count
     End Sub
 
     Public Sub DataArrival(ByVal sender As Winsock, ByVal BytesTotal As Integer)
@@ -212,7 +211,7 @@ Public Class frmMain
     Private Sub mainTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mainTimer.Tick
         ' Elapsed minutes are rounded, so the call runs about 0 or 60 minutes after LastCommand.
         ' The check happens on every two-minute tick.
-        If CLng((Environment.TickCount - LastCommand) / (60000)) Mod 60 = 0 Then
+        If CLng((Environment.TickCount - LastCommand) / 60000) Mod 60 = 0 Then
             Call KillAllPics()
         End If
     End Sub
@@ -223,6 +222,6 @@ Public Class frmMain
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim t = Get_Transacion_for_SMS(0)
+        Get_Transacion_for_SMS(0)
     End Sub
 End Class

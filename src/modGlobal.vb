@@ -132,7 +132,6 @@ Module modGlobal
             Loop
             sr.Close()
         Catch exp As Exception
-            Dim errMsg As String = exp.Message
             Return exp.Message & "Error_7070|خطأ بجلب سجل البيانات"
         Finally
             sr.Dispose()

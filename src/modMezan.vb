@@ -93,7 +93,7 @@ Module modMezan
                 Res &= FixNull(UserT.Rows(i).Item(0).ToString()) & "^" & FixNull(UserT.Rows(i).Item(1).ToString()) & "|"
             Next
         Catch ex As Exception
-            Res = "Error_" & (8000) & "|" & ex.Message
+            Res = "Error_8000|" & ex.Message
         End Try
 
         Return Res
@@ -108,10 +108,9 @@ Module modMezan
         If R = False Then
             Res = ErrDesc
         Else
-            Dim BuDate As Object = Mezan.System.Business_Date
             Err.Clear()
 
-            Dim RMT_Waseet As VariantType = Mezan.Account.Get_Acc_Id(RMT_Waseet_IN)
+            Dim RMT_Waseet As Integer = Mezan.Account.Get_Acc_Id(RMT_Waseet_IN)
             Dim ResulteNot As Integer = Mezan.Account.Get_Nots_Count(AccId)
             If ResulteNot = 0 Then
                 Dim TrId As Integer
@@ -180,10 +179,9 @@ Module modMezan
         If R = False Then
             Res = ErrDesc
         Else
-            Dim BuDate As Object = Mezan.System.Business_Date
             Err.Clear()
 
-            Dim RMT_Waseet As VariantType = Mezan.Account.Get_Acc_Id(RMT_Waseet_IN)
+            Dim RMT_Waseet As Integer = Mezan.Account.Get_Acc_Id(RMT_Waseet_IN)
             Dim ResulteNot As Integer = Mezan.Account.Get_Nots_Count(AccId)
             If ResulteNot = 0 Then
                 Dim TrId As Object = Mezan.Transaction.TransByCode.Add(AccId, RMT_Waseet, 3, Amount, 0, Desc, "", 0, Brn, Date.MinValue, 0, False, False, 1604)
@@ -259,8 +257,6 @@ Module modMezan
 
 
     Public Function Get_Server_Info() As String
-        Dim MyComputer As New Microsoft.VisualBasic.Devices.ComputerInfo
-        Dim winver As String = MyComputer.OSPlatform
         Dim SQLVer As String = ""
         Dim RmtActive As String = ""
         Dim State As String = ""
@@ -518,8 +514,7 @@ Finished:
             Dim count As Long = ct.Columns.Count
             Dim rc As Long = ct.Rows.Count
             For i As Int16 = 0 To count - 1
-                Dim cap As Object = ct.Columns(i).Caption
-                cp = cp & cap & "^"
+                cp = cp & ct.Columns(i).Caption & "^"
 
             Next
             If cp <> "" Then cp = cp.Substring(0, cp.Length - 1)
@@ -575,8 +570,7 @@ Finished:
         Dim Re As String = ""
         Mezan.Data.ExecuteNonQuery(SQL)
         If Err.Number <> 0 Then
-            Dim desc = Err.Description
-            Re = "Error_" & Err.Number & "|" & desc
+            Re = "Error_" & Err.Number & "|" & Err.Description
         Else
             Add_To_Log(SQL, "", False, False)
         End If

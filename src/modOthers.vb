@@ -130,7 +130,7 @@ Module modOthers
         For i = 1 To Len(t)
             c = Mid(t, i, 1) & c
         Next
-        Return (sk & c).ToString.ToLower
+        Return (sk & c).ToLower
     End Function
     ' Back Secret
     Public Function Resecret(ByRef txt As String) As String
@@ -151,9 +151,9 @@ Module modOthers
         Next
         c1 = ""
         For i = 1 To Len(c2) Step 2
-            c = CStr(Chr(CInt(Val("&h" & Mid(c2, i, 2)) Xor k)))
+            c = Chr(CInt(Val("&h" & Mid(c2, i, 2)) Xor k))
             If InStr(En, c) <> 0 Then
-                c = CStr(Mid(Arb, InStr(En, c), 1))
+                c = Mid(Arb, InStr(En, c), 1)
             End If
             c1 = c1 & c
         Next

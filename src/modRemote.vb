@@ -72,7 +72,7 @@ Module modRemote
             FlagLog = 1
 
         End If
-        OpenConnection = CBool(Err.Number = 0) And CBool(UsId)
+        OpenConnection = (Err.Number = 0) And CBool(UsId)
         If Err.Number <> 0 Then Add_To_Log("Open Connection Error " & Err.Description, "", True, True)
     End Function
 
@@ -96,7 +96,7 @@ Module modRemote
         If InStr(Cmd, ".") = 0 Then Cmd = "." & Cmd
         Dim Acc As String = Trim((Cmd.Split(".")(1)))
         Dim Brn As Integer = Val(ss(5))
-        Dim SockData As String = sok.RemoteHostIP & "$" & Format(Cmd_Id, "000") & "B" & Key.ToString & "U" & UserId.ToString
+        Dim SockData As String = sok.RemoteHostIP & "$" & Format(Cmd_Id, "000") & "B" & Key & "U" & UserId.ToString
 
         '============================================================
         Dim ss_Ord() As String = Ord.Split("^")
@@ -104,11 +104,8 @@ Module modRemote
         Dim Order_Date As Date = Trim(ss_Ord(1))
         Dim Order_Sgin As String = Trim(ss_Ord(2))
 
-        If Err.Number <> 0 Then
-        End If
         Dim LogOK As Boolean = False
         Dim LogVal As String = ""
-        Dim MezanDate = Mezan.System.Business_Date
         Dim BranchBank() As String = Microsoft.VisualBasic.Left(ss(3), InStr(ss(3) & "-", "-") - 1).Split("!")
         Dim BankNum As Integer = Val(BranchBank(1))
         If BankNum <> Mezan.System.Bank_Id Then Cmd_Id = -1
@@ -521,7 +518,7 @@ Module modRemote
         Dim Rs As New DataTable
         Rs = Mezan.Data.Fill_Table("SELECT * FROM RMT_Orders_In WHERE (OrderId = N'" & Replace(ord, "'", "''") & "')")
 
-        ChkOrder = CBool(Rs.Rows.Count = 0)
+        ChkOrder = (Rs.Rows.Count = 0)
         If Not IsExe() Then ChkOrder = True
 
         Rs.Dispose()
@@ -533,7 +530,7 @@ Module modRemote
 
                 Add_To_Log("FromBank=" & OBKId & " , Bnk=" & Mezan.System.Bank_Id, "", False, False)
                 ChkOrder = False
-            ElseIf CBool(Mezan.System.Branch_Id <> fromBrn) And IsExe() Then
+            ElseIf Mezan.System.Branch_Id <> fromBrn And IsExe() Then
                 msg = "Error_09| خطأ غير محدد في الإتصال"
                 Cmd_Id = 999
                 ChkOrder = False
@@ -557,7 +554,6 @@ Module modRemote
             ElseIf (EODState = 3) Then
                 msg = "Error_31|" & "لم يتم الاتصال بقاعدة بيانات الفرع المطلوب"
                 Cmd_Id = 999
-                ChkOrder = False
                 ChkOrder = False
             End If
         End If

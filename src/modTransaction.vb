@@ -158,7 +158,6 @@ Module modTransaction
         End If
 
         Dim out_str As String = ""
-        Dim yearStart As String = Year(Mezan.System.Business_Date).ToString.Trim & "/01/01"
         Dim History2Out As String = ""
 
         Dim Dt As DataTable = Mezan.Transaction.GetHistory(AccId, StartDate, Nothing, English, MaxRows)
@@ -190,7 +189,6 @@ Module modTransaction
             Dim Day_Diff As String = ""
             If tDate <> "" And IsDate(Last_Bal_Date) Then
                 Day_Diff = CInt(DateDiff(DateInterval.Day, CDate(Last_Bal_Date), CDate(tDate))).ToString
-                Day_Diff = CStr(Day_Diff)
             End If
             Desc = Desc.Replace("_", "").Replace("  ", " ").Replace("^", ",").Replace("|", ",")
 
