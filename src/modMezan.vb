@@ -406,10 +406,10 @@ Module modMezan
     End Function
     Public Function Get_Renritix_Code(ByVal Acc_Id As Long, Optional ByVal IsNew As Boolean = False) As String
         On Error Resume Next
-        Dim _1 As Object = Mezan.Account.Renritix.Get_Random_SMS_Code(Acc_Id, IsNew, 4)
+        Dim Code As Object = Mezan.Account.Renritix.Get_Random_SMS_Code(Acc_Id, IsNew, 4)
         Dim Res As String = ""
-        If _1 <> "" Then
-            Res = "OK005_" & _1
+        If Code <> "" Then
+            Res = "OK005_" & Code
         Else
             Res = "Error_10000|"
         End If
@@ -431,7 +431,7 @@ Module modMezan
         On Error Resume Next
         Dim Res As Boolean = False
         ErrDesc = ""
-        Dim _39 As String = ""
+        Dim Sc39 As String = ""
         Dim state As Integer = 0
         Err.Clear()
         Dim SQLAC = "SELECT MA_SC39,Ma_AcState,Ma_ConfAcc FROM ECS_Master_SC INNER JOIN ECS_Master ON MS_AccId = ECS_Master.Ma_AccId WHERE Ma_ConfAcc = 1 and MA_AccId=" & AccId
@@ -439,17 +439,17 @@ Module modMezan
 
 
         If AC.Rows.Count > 0 Then
-            _39 = AC.Rows(0).Item("MA_SC39").ToString.Trim
+            Sc39 = AC.Rows(0).Item("MA_SC39").ToString.Trim
             state = Val(AC.Rows(0).Item("Ma_AcState").ToString.Trim)
         End If
-        _39 = Left$(_39 & "00000000000000000000", 20)
-        Dim _39Up As Integer = Convert.ToInt16(_39.Substring(0, 1))
+        Sc39 = Left$(Sc39 & "00000000000000000000", 20)
+        Dim Sc39Up As Integer = Convert.ToInt16(Sc39.Substring(0, 1))
 
-        Dim _39Dw As Integer = Convert.ToInt16(_39.Substring(1, 1))
+        Dim Sc39Dw As Integer = Convert.ToInt16(Sc39.Substring(1, 1))
         Dim HQAccId As Integer = Mezan.Account.Get_Acc_Id(AccNum_Hq_A)
         If AccId = HQAccId Then
-            _39Up = 1
-            _39Dw = 0
+            Sc39Up = 1
+            Sc39Dw = 0
         End If
         If AccId = 0 Then
 
@@ -463,7 +463,7 @@ Module modMezan
             GoTo Finished
         End If
 
-        If (_39Up = 0 Or _39Dw = 1) And isHQ = False Then
+        If (Sc39Up = 0 Or Sc39Dw = 1) And isHQ = False Then
             ErrDesc = "Error_92|لا يمكن التعامل مع هذا الحساب"
             GoTo Finished
         End If
@@ -520,7 +520,7 @@ Finished:
             If cp <> "" Then cp = cp.Substring(0, cp.Length - 1)
             For z As Integer = 0 To rc - 1
                 For i As Int32 = 0 To count - 1
-                    Dim [ctype] As Object = ct.Columns(i).DataType.Name
+                    Dim ColType As String = ct.Columns(i).DataType.Name
 
                     If IsDBNull(ct.Rows(z).Item(i)) Then
                         cv = ""
@@ -528,9 +528,9 @@ Finished:
                         cv = Trim(ct.Rows(z).Item(i).ToString)
                     End If
 
-                    If [ctype] = "Byte[]" Then cv = ""
+                    If ColType = "Byte[]" Then cv = ""
 
-                    If IsDate(cv) And [ctype] = "DateTime" Then
+                    If IsDate(cv) And ColType = "DateTime" Then
 
                         If IsFullDate Then
                             cv = Format(CDate(cv), "yyyy/MM/dd HH:mm:ss")
@@ -539,7 +539,7 @@ Finished:
                         End If
                     End If
 
-                    If [ctype] = "Boolean" Then
+                    If ColType = "Boolean" Then
                         If cv = "" Or cv = "False" Or cv = "0" Then
                             cv = "0"
                         Else

@@ -28,19 +28,19 @@ Module modSysInfo
         Dim Instal_Resultado As String = ""
         Dim strComputer As String = "."
         Dim dtmInstallDate
-        Dim objWMIService = CreateObject("WbemScripting.SWbemDateTime")
-        Dim objWMIService1 = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & strComputer & "\root\cimv2")
-        Dim colItems = objWMIService1.ExecQuery("Select * from Win32_OperatingSystem")
+        Dim objDateTime = CreateObject("WbemScripting.SWbemDateTime")
+        Dim objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & strComputer & "\root\cimv2")
+        Dim colItems = objWMIService.ExecQuery("Select * from Win32_OperatingSystem")
         Dim objItem
 
         For Each objItem In colItems
             Instal_Resultado = objItem.Caption
-            objWMIService.Value = objItem.InstallDate
-            dtmInstallDate = objWMIService.GetVarDate
+            objDateTime.Value = objItem.InstallDate
+            dtmInstallDate = objDateTime.GetVarDate
             Install_Date = dtmInstallDate
         Next
 
-        objWMIService = Nothing
+        objDateTime = Nothing
         Return Instal_Resultado & " " & SysInfo_GetsType()
     End Function
 
@@ -49,12 +49,12 @@ Module modSysInfo
         Dim Resultado As String = ""
 
         Dim objShell = CreateObject("WScript.Shell")
-        Dim objWMIRead = objShell.RegRead("HKLM\SYSTEM\CurrentControlSet\Control\Session Manager\Environment\PROCESSOR_ARCHITECTURE")
+        Dim Architecture = objShell.RegRead("HKLM\SYSTEM\CurrentControlSet\Control\Session Manager\Environment\PROCESSOR_ARCHITECTURE")
         ' Any other architecture value leaves the suffix empty, so the caption ends with a bare
         ' space.
-        If objWMIRead = "x86" Then
+        If Architecture = "x86" Then
             Resultado = "32 bit"
-        ElseIf objWMIRead = "AMD64" Then
+        ElseIf Architecture = "AMD64" Then
             Resultado = "64 bit"
         End If
         Return Resultado
