@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-''' <summary>Every remote order (jobs 10 to 34) and the rules they rest on, sent as a remote branch sends them.</summary>
+''' <summary>Every remote order and the rules they rest on, sent as a remote branch sends them.</summary>
 Partial Public Class BranchTests
 
     ''' <summary>A confirmed account of currency 1 that remote branches may work on; its id.</summary>

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports SelleVik.modOthers
 
-''' <summary>Sessions through the Winsock class (jobs 8 and 9).</summary>
+''' <summary>Sessions through the Winsock class.</summary>
 Partial Public Class BranchTests
 
     Private Function Sessions() As Integer

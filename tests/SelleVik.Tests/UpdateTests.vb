@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-''' <summary>The self-update (job 5): what of it runs on this machine.</summary>
+''' <summary>The self-update: what of it runs on this machine.</summary>
 Partial Public Class BranchTests
 
     ''' <summary>Packs the folder's content into the archive with 7z.</summary>

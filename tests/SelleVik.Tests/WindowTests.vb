@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-''' <summary>The start, the settings, the window and the log (jobs 1 to 7).</summary>
+''' <summary>The start, the settings, the window and the log.</summary>
 <Collection("Branch")>
 Partial Public Class BranchTests
     Private ReadOnly B As Branch
