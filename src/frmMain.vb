@@ -39,7 +39,7 @@ Public Class frmMain
         ' The trust list is loaded before Listen, so the first connection is already checked
         ' against it.
         ReadTrustIp()
-        SCM = My.Application.Info.Title & " " & Application.ProductVersion.ToString
+        SCM = My.Application.Info.Title & " " & Application.ProductVersion
         NotifyIcon1.Text = SCM
         ChangeIcon(0)
         Me.Text = SCM

@@ -17,7 +17,6 @@ Module modGlobal
     Public AccNum_Hq_A As String, AccNum_Hq_B As String
     Public RmtVer As String
     Public LogId As String
-    Private RemoteActive As Integer
     Public LastCommand As Integer
     Public IsTransaction As Boolean
     Public Cmd_Id As Integer

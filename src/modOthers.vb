@@ -48,7 +48,7 @@ Module modOthers
                 found = True
             Else
                 For i As Integer = 0 To sip.Split(",").Length - 2
-                    Dim ss As String = sip.Split(",")(i).ToString
+                    Dim ss As String = sip.Split(",")(i)
                     Dim st As Integer = InStr(ss, "*")
                     If ss = ip Then
                         found = True
