@@ -91,11 +91,11 @@ Module modRemote
         Dim BranchCmdParts() As String = BranchCmd.Split("-")
         Dim FromBrn As Integer = Val(BranchCmdParts(0))
         Cmd_Id = Val(BranchCmdParts(1))
-        Dim Cmd As String = Trim(ss(4)) ',Acc,Brn
+        Dim Cmd As String = Trim(ss(4)) ',Acc,Ccy
 
         If InStr(Cmd, ".") = 0 Then Cmd = "." & Cmd
         Dim Acc As String = Trim((Cmd.Split(".")(1)))
-        Dim Brn As Integer = Val(ss(5))
+        Dim Ccy As Integer = Val(ss(5))
         Dim SockData As String = sok.RemoteHostIP & "$" & Format(Cmd_Id, "000") & "B" & Key & "U" & UserId.ToString
 
         '============================================================
@@ -125,7 +125,7 @@ Module modRemote
                     Dim UserName As String = Trim(ss(6))
                     LogOK = True
                     If Not Addonly Then AddUser(Key, UserId, UserName)
-                    Ret = Get_Cust_Info(Acc, Brn, UserId, sok.IsHQ)
+                    Ret = Get_Cust_Info(Acc, Ccy, UserId, sok.IsHQ)
 
                 Case 2, 200 ' History Account
                     LogOK = True
@@ -133,7 +133,7 @@ Module modRemote
                     Dim MonthPrev As Boolean = Val(ss(7)) = 1
                     Dim nRec As Integer = Val(ss(8))
 
-                    Ret = GetHistory(Acc, Brn, UserId, StartDate, MonthPrev, sok.IsHQ, nRec)
+                    Ret = GetHistory(Acc, Ccy, UserId, StartDate, MonthPrev, sok.IsHQ, nRec)
 
                 Case 201
                     LogOK = True
@@ -152,14 +152,14 @@ Module modRemote
                 Case 3
                     LogOK = True
                     Dim Typ As Integer = Val(ss(6))
-                    Ret = GetSgin(Acc, Brn, UserId, Typ, sok.IsHQ)
+                    Ret = GetSgin(Acc, Ccy, UserId, Typ, sok.IsHQ)
                     sok.SendFile(Ret)
                     Ret = ""
 
                 Case 4 'State Check
                     LogOK = True
                     Dim Num As Long = Val(ss(6))
-                    Ret = Get_Chq_State(Acc, Brn, Num, sok.IsHQ)
+                    Ret = Get_Chq_State(Acc, Ccy, Num, sok.IsHQ)
 
                 Case 5 'Find Renritix Code
                     Dim Acc_Id As Long = Val(ss(4))
@@ -204,13 +204,13 @@ Module modRemote
                     LogOK = True
 
                     IsTransaction = True
-                    Dim AccTo As Decimal = Val(ss(6))
-                    Dim speed As Long = Val(ss(7))
-                    Dim opType As Long = Val(ss(8))
+                    Dim Amount As Decimal = Val(ss(6))
+                    Dim ChqType As Long = Val(ss(7))
+                    Dim Chq As Long = Val(ss(8))
                     Dim notes As String = ss(9)
-                    Dim amo As String = ss(10)
-                    Ret = Cach_Add_Down(Acc, Brn, AccTo, speed, _
-                     opType, notes, amo, _
+                    Dim Remote_Tr As String = ss(10)
+                    Ret = Cach_Add_Down(Acc, Ccy, Amount, ChqType, _
+                     Chq, notes, Remote_Tr, _
                      Key, UserId, sok.IsHQ)
 
                 Case 121 'Cach transfer remove
@@ -224,11 +224,11 @@ Module modRemote
                     LogOK = True
 
                     IsTransaction = True
-                    Dim AccTo As Decimal = Val(ss(6))
+                    Dim Amount As Decimal = Val(ss(6))
                     Dim notes As String = ss(9)
-                    Dim amo As String = ss(8)
-                    Ret = Cach_Add_Up(Acc, Brn, AccTo,
-                     notes, amo,
+                    Dim Remote_Tr As String = ss(8)
+                    Ret = Cach_Add_Up(Acc, Ccy, Amount,
+                     notes, Remote_Tr,
                       Key, UserId, sok.IsHQ)
 
                 Case 131 'Cach transfer remove
@@ -273,10 +273,10 @@ Module modRemote
                 Case 210 ''Add Trasaction
                     Dim AccD As String = Trim(ss(4))
                     Dim AccC As String = Trim(ss(5))
-                    Brn = Val(ss(6))
+                    Ccy = Val(ss(6))
 
-                    Dim cd = Mezan.Account.Get_Acc_Id(AccD, Brn)
-                    Dim cc = Mezan.Account.Get_Acc_Id(AccC, Brn)
+                    Dim cd = Mezan.Account.Get_Acc_Id(AccD, Ccy)
+                    Dim cc = Mezan.Account.Get_Acc_Id(AccC, Ccy)
 
                     Dim Tr = Val(ss(7))
                     Dim Amount = Val(ss(8))
@@ -293,88 +293,88 @@ Module modRemote
                 Case 220 'Add Kaid
                     Dim FuncId = Val(ss(4))
                     Dim EntDesc = Trim(ss(5))
-                    Brn = Val(ss(6))
+                    Ccy = Val(ss(6))
 
                     Dim strTransAcc = Trim(ss(7))
                     Dim C1 = Val(ss(8))
-                    Dim acc1 = Mezan.Account.Get_Acc_Id(strTransAcc, Brn)
+                    Dim acc1 = Mezan.Account.Get_Acc_Id(strTransAcc, Ccy)
 
                     Dim strToAcc2 = Trim(ss(9))
                     Dim C2 = Val(ss(10))
-                    Dim acc2 = Mezan.Account.Get_Acc_Id(strToAcc2, Brn)
+                    Dim acc2 = Mezan.Account.Get_Acc_Id(strToAcc2, Ccy)
 
 
                     Dim strToAcc3 = Trim(ss(11))
                     Dim C3 = Val(ss(12))
-                    Dim acc3 = Mezan.Account.Get_Acc_Id(strToAcc3, Brn)
+                    Dim acc3 = Mezan.Account.Get_Acc_Id(strToAcc3, Ccy)
 
                     Dim strToAcc4 = Trim(ss(13))
                     Dim C4 = Val(ss(14))
-                    Dim acc4 = Mezan.Account.Get_Acc_Id(strToAcc4, Brn)
+                    Dim acc4 = Mezan.Account.Get_Acc_Id(strToAcc4, Ccy)
 
                     Dim strToAcc5 = Trim(ss(15))
                     Dim C5 = Val(ss(16))
-                    Dim acc5 = Mezan.Account.Get_Acc_Id(strToAcc5, Brn)
+                    Dim acc5 = Mezan.Account.Get_Acc_Id(strToAcc5, Ccy)
 
                     Dim strToAcc6 = Trim(ss(17))
                     Dim C6 = Val(ss(18))
-                    Dim acc6 = Mezan.Account.Get_Acc_Id(strToAcc6, Brn)
+                    Dim acc6 = Mezan.Account.Get_Acc_Id(strToAcc6, Ccy)
 
                     Dim strToAcc7 = Trim(ss(19))
                     Dim C7 = Val(ss(20))
-                    Dim acc7 = Mezan.Account.Get_Acc_Id(strToAcc7, Brn)
+                    Dim acc7 = Mezan.Account.Get_Acc_Id(strToAcc7, Ccy)
 
                     Dim strToAcc8 = Trim(ss(21))
                     Dim C8 = Val(ss(22))
-                    Dim acc8 = Mezan.Account.Get_Acc_Id(strToAcc8, Brn)
+                    Dim acc8 = Mezan.Account.Get_Acc_Id(strToAcc8, Ccy)
 
                     Dim strToAcc9 = Trim(ss(23))
                     Dim C9 = Val(ss(24))
-                    Dim acc9 = Mezan.Account.Get_Acc_Id(strToAcc9, Brn)
+                    Dim acc9 = Mezan.Account.Get_Acc_Id(strToAcc9, Ccy)
 
                     Dim strToAcc10 = Trim(ss(25))
                     Dim C10 = Val(ss(26))
-                    Dim acc10 = Mezan.Account.Get_Acc_Id(strToAcc10, Brn)
+                    Dim acc10 = Mezan.Account.Get_Acc_Id(strToAcc10, Ccy)
 
                     Dim strToAcc11 = Trim(ss(27))
                     Dim C11 = Val(ss(28))
-                    Dim acc11 = Mezan.Account.Get_Acc_Id(strToAcc11, Brn)
+                    Dim acc11 = Mezan.Account.Get_Acc_Id(strToAcc11, Ccy)
 
                     Dim strToAcc12 = Trim(ss(29))
                     Dim C12 = Val(ss(30))
-                    Dim acc12 = Mezan.Account.Get_Acc_Id(strToAcc12, Brn)
+                    Dim acc12 = Mezan.Account.Get_Acc_Id(strToAcc12, Ccy)
 
                     Dim strToAcc13 = Trim(ss(31))
                     Dim C13 = Val(ss(32))
-                    Dim acc13 = Mezan.Account.Get_Acc_Id(strToAcc13, Brn)
+                    Dim acc13 = Mezan.Account.Get_Acc_Id(strToAcc13, Ccy)
 
                     Dim strToAcc14 = Trim(ss(33))
                     Dim C14 = Val(ss(34))
-                    Dim acc14 = Mezan.Account.Get_Acc_Id(strToAcc14, Brn)
+                    Dim acc14 = Mezan.Account.Get_Acc_Id(strToAcc14, Ccy)
 
                     Dim strToAcc15 = Trim(ss(35))
                     Dim C15 = Val(ss(36))
-                    Dim acc15 = Mezan.Account.Get_Acc_Id(strToAcc15, Brn)
+                    Dim acc15 = Mezan.Account.Get_Acc_Id(strToAcc15, Ccy)
 
                     Dim strToAcc16 = Trim(ss(37))
                     Dim C16 = Val(ss(38))
-                    Dim acc16 = Mezan.Account.Get_Acc_Id(strToAcc16, Brn)
+                    Dim acc16 = Mezan.Account.Get_Acc_Id(strToAcc16, Ccy)
 
                     Dim strToAcc17 = Trim(ss(39))
                     Dim C17 = Val(ss(40))
-                    Dim acc17 = Mezan.Account.Get_Acc_Id(strToAcc17, Brn)
+                    Dim acc17 = Mezan.Account.Get_Acc_Id(strToAcc17, Ccy)
 
                     Dim strToAcc18 = Trim(ss(41))
                     Dim C18 = Val(ss(42))
-                    Dim acc18 = Mezan.Account.Get_Acc_Id(strToAcc18, Brn)
+                    Dim acc18 = Mezan.Account.Get_Acc_Id(strToAcc18, Ccy)
 
                     Dim strToAcc19 = Trim(ss(43))
                     Dim C19 = Val(ss(44))
-                    Dim acc19 = Mezan.Account.Get_Acc_Id(strToAcc19, Brn)
+                    Dim acc19 = Mezan.Account.Get_Acc_Id(strToAcc19, Ccy)
 
                     Dim strToAcc20 = Trim(ss(45))
                     Dim C20 = Val(ss(46))
-                    Dim acc20 = Mezan.Account.Get_Acc_Id(strToAcc20, Brn)
+                    Dim acc20 = Mezan.Account.Get_Acc_Id(strToAcc20, Ccy)
                     '################################################################
                     Ret = Add_Kaid(FromBrn, FuncId, EntDesc,
                                         acc1, C1, acc2, C2, acc3, C3, acc4, C4, acc5, C5, acc6, C6, acc7, C7, acc8, C8,
