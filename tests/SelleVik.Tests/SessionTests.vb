@@ -27,7 +27,7 @@ Partial Public Class BranchTests
             Using r As New Remote
                 Assert.Equal("", r.Greeting)
             End Using
-            Assert.Contains(B.LogLines(), Function(l) l.EndsWith("Reject 127.0.0.1"))
+            Assert.True(Branch.WaitFor(Function() B.LogLines().Any(Function(l) l.EndsWith("Reject 127.0.0.1"))))
             File.WriteAllText(trust, "firewall=on" & vbCrLf & "10.9.9.9" & vbCrLf & "127.0.*" & vbCrLf)
             Using r As New Remote
                 Assert.Equal("Connect_OK<EOM>", r.Greeting)
